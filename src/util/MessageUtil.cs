@@ -1,0 +1,37 @@
+using System;
+using System.IO;
+
+namespace ChatServer.util
+{
+    class MessageUtil
+    {
+        /// <summary>
+        /// Expects a 7-bit length prefix followed by UTF-8 bytes, as BinaryWriter.Write(string)
+        /// produces; trailing buffer bytes are ignored.
+        /// </summary>
+        public static string ConvertToMessage(byte[] packet)
+        {
+            MemoryStream ms = new MemoryStream(packet);
+            BinaryReader br = new BinaryReader(ms);
+            var message = br.ReadString();
+            ms.Close();
+            br.Close();
+            return message;
+        }
+
+        /// <summary>
+        /// Always returns 1024 bytes, zero-padded after the encoded string; a message whose
+        /// encoding exceeds 1024 bytes makes the fixed-size MemoryStream throw.
+        /// </summary>
+        public static byte[] ConvertToPacket(string message)
+        {
+            Byte[] data = new Byte[1024];
+            MemoryStream ms = new MemoryStream(data);
+            BinaryWriter br = new BinaryWriter(ms);
+            br.Write(message);
+            br.Close();
+            ms.Close();
+            return data;
+        }
+    }
+}
