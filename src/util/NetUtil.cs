@@ -39,9 +39,9 @@ namespace ChatServer.util
 
         }
 
-        public static void StartListening()
+        public static void StartListening(string address)
         {
-            var serverEndPoint = new IPEndPoint(IPAddress.Parse("172.16.10.197"), 8888);
+            var serverEndPoint = new IPEndPoint(IPAddress.Parse(address ?? "172.16.10.197"), 8888);
             var serverSocket = new Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp);
 
             try
