@@ -63,8 +63,7 @@ namespace ChatServer
             } catch (Exception e)
             {
                 Console.WriteLine(e);
-                
-                socket.Shutdown(System.Net.Sockets.SocketShutdown.Both);
+                // Close alone, as in ReadCallback's catch: the socket may be closed already.
                 socket.Close();
             }
         }

@@ -109,7 +109,8 @@ namespace ChatServer.util
                 // decoded from whatever the buffer holds.
                 QueueUtil.Enqueue(new Item(state));
                 // ProcessItem may already have closed the socket after an exit message, so
-                // Connected is checked before re-arming.
+                // Connected is checked before re-arming; a close between the check and the
+                // receive ends in the catch below.
                 if (handler.Connected)
                 {
                     handler.BeginReceive(state.buffer, 0, StateObject.BufferSize, 0,
@@ -119,7 +120,8 @@ namespace ChatServer.util
             catch (Exception e1)
             {
                 Console.WriteLine("예외 발생...");
-                handler.Shutdown(SocketShutdown.Both);
+                // Close alone: ProcessItem may have closed the socket already, and Shutdown
+                // would then throw on this pool thread and end the process.
                 handler.Close();
             }
         }
