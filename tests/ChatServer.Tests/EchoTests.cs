@@ -9,8 +9,7 @@ namespace ChatServer.Tests
         {
             using var first = Server.Connect();
             using var second = Server.Connect();
-            // The long message before a shorter one on the same client would show leftover bytes
-            // of the shared receive buffer.
+            // A long message, then a shorter one, through the same client's reused receive buffer.
             var rounds = new[]
             {
                 ("hello", "안녕하세요"),
