@@ -9,16 +9,16 @@ namespace ChatServer.util
         private readonly byte[] packet;
 
         /// <summary>
-        /// Decodes and re-encodes immediately, then clears the shared receive buffer so the next
-        /// receive starts from zeros.
+        /// Decodes and re-encodes immediately, then drops the message from the front of the shared
+        /// receive buffer.
         /// </summary>
         public Item(NetUtil.StateObject _state)
         {
             state = _state;
-            message = MessageUtil.ConvertToMessage(_state.buffer);
+            message = MessageUtil.ConvertToMessage(_state.buffer, out int size);
             packet = MessageUtil.ConvertToPacket(message);
             // Must come after decoding: state.buffer is reused by the next BeginReceive.
-            state.ClearBuffer();
+            state.ClearBuffer(size);
         }
 
         public NetUtil.StateObject State => state;

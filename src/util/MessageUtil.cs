@@ -7,13 +7,15 @@ namespace ChatServer.util
     {
         /// <summary>
         /// Expects a 7-bit length prefix followed by UTF-8 bytes, as BinaryWriter.Write(string)
-        /// produces; trailing buffer bytes are ignored.
+        /// produces; trailing buffer bytes are ignored, and size is set to the bytes the message
+        /// takes, its prefix included.
         /// </summary>
-        public static string ConvertToMessage(byte[] packet)
+        public static string ConvertToMessage(byte[] packet, out int size)
         {
             MemoryStream ms = new MemoryStream(packet);
             BinaryReader br = new BinaryReader(ms);
             var message = br.ReadString();
+            size = (int)ms.Position;
             ms.Close();
             br.Close();
             return message;

@@ -21,16 +21,32 @@ namespace ChatServer.util
             public const int BufferSize = 1024;
 
             /// <summary>
-            /// Zeroes the whole buffer so leftover bytes from a longer earlier message cannot
-            /// follow a shorter one.
+            /// Drops the first size bytes, moves the bytes received after them to the front and
+            /// zeroes the rest, so leftover bytes from a longer earlier message cannot follow a
+            /// shorter one.
             /// </summary>
-            public void ClearBuffer()
+            public void ClearBuffer(int size)
             {
-                Array.Clear(buffer, 0, BufferSize);
+                received -= size;
+                Array.Copy(buffer, size, buffer, 0, received);
+                Array.Clear(buffer, received, BufferSize - received);
+            }
+
+            /// <summary>
+            /// Tells whether the received bytes start with a whole message. The buffer is zero past
+            /// them, so a message that has come only in part decodes past them; a length past the
+            /// buffer throws.
+            /// </summary>
+            public bool HoldsMessage()
+            {
+                MessageUtil.ConvertToMessage(buffer, out int size);
+                return size <= received;
             }
 
             // Receive buffer.
             public byte[] buffer = new byte[BufferSize];
+            // Bytes of the buffer that hold received data.
+            public int received;
             // Received data string.
             public StringBuilder sb = new StringBuilder();
 
@@ -105,15 +121,20 @@ namespace ChatServer.util
                     handler.Close();
                     return;
                 }
-                // Assumes one receive holds exactly one whole message; a split or merged read is
-                // decoded from whatever the buffer holds.
-                QueueUtil.Enqueue(new Item(state));
+                // A receive may hold part of a message or several: each whole one is queued, and a
+                // part waits at the front of the buffer for the rest.
+                state.received += bytesRead;
+                while (state.HoldsMessage())
+                {
+                    QueueUtil.Enqueue(new Item(state));
+                }
                 // ProcessItem may already have closed the socket after an exit message, so
                 // Connected is checked before re-arming; a close between the check and the
                 // receive ends in the catch below.
                 if (handler.Connected)
                 {
-                    handler.BeginReceive(state.buffer, 0, StateObject.BufferSize, 0,
+                    handler.BeginReceive(state.buffer, state.received,
+                               StateObject.BufferSize - state.received, 0,
                                new AsyncCallback(ReadCallback), state);
                 }
             }

@@ -1,3 +1,5 @@
+using System.IO;
+using System.Threading;
 using Xunit;
 
 namespace ChatServer.Tests
@@ -23,6 +25,27 @@ namespace ChatServer.Tests
                 Assert.Equal(Server.Packet(toFirst), Server.Receive(first));
                 Assert.Equal(Server.Packet(toSecond), Server.Receive(second));
             }
+        }
+
+        [Fact]
+        public void MessagesSplitOrJoinedAcrossReceivesEachGetTheirEcho()
+        {
+            using var client = Server.Connect();
+            // One round first, so that the server is receiving on this connection.
+            Server.Send(client, "one");
+            Assert.Equal(Server.Packet("one"), Server.Receive(client));
+            var bytes = new MemoryStream();
+            var writer = new BinaryWriter(bytes);
+            writer.Write(new string('y', 600));
+            writer.Write("two");
+            var data = bytes.ToArray();
+            // The first byte of the long message's length prefix alone, then the rest of it with
+            // another message joined on.
+            client.GetStream().Write(data, 0, 1);
+            Thread.Sleep(200);
+            client.GetStream().Write(data, 1, data.Length - 1);
+            Assert.Equal(Server.Packet(new string('y', 600)), Server.Receive(client));
+            Assert.Equal(Server.Packet("two"), Server.Receive(client));
         }
     }
 }

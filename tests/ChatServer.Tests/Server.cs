@@ -32,8 +32,7 @@ namespace ChatServer.Tests
         }
 
         /// <summary>
-        /// Sends the message as BinaryWriter.Write(string) writes it, in one write, since the
-        /// server takes one receive as one whole message.
+        /// Sends the message as BinaryWriter.Write(string) writes it, in one write.
         /// </summary>
         public static void Send(TcpClient client, string message)
         {
