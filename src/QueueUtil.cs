@@ -30,9 +30,9 @@ namespace ChatServer
                     // busy even when idle.
                     if (cq.TryDequeue(out Item item))
                     {
-                        // Each item runs on the thread pool, so two items from the same client can
-                        // be sent out of order.
-                        ThreadPool.QueueUserWorkItem(new WaitCallback(ProcessItem), item);
+                        // Sent on this thread, so each client gets its echoes in the order they
+                        // were queued, one whole packet at a time.
+                        ProcessItem(item);
                         item = null;
                     }
                 }
