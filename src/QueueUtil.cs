@@ -13,10 +13,10 @@ namespace ChatServer
     {
         private static ConcurrentQueue<Item> cq = new ConcurrentQueue<Item>();
         
-        public static void Enqueue(Item state)
+        public static void Enqueue(Item item)
         {
             Console.WriteLine("enqueue state...");
-            cq.Enqueue(state); 
+            cq.Enqueue(item); 
         }
 
         public static void StartDetecting()
@@ -33,16 +33,14 @@ namespace ChatServer
                         // Sent on this thread, so each client gets its echoes in the order they
                         // were queued, one whole packet at a time.
                         ProcessItem(item);
-                        item = null;
                     }
                 }
             });
             t.Start();
         }
 
-        private static void ProcessItem(Object _item)
+        private static void ProcessItem(Item item)
         {
-            Item item = _item as Item;
             var socket = item.State.workSocket;
             var message = item.Message;
             try
