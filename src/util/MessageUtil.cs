@@ -27,7 +27,7 @@ namespace ChatServer.util
         /// </summary>
         public static byte[] ConvertToPacket(string message)
         {
-            Byte[] data = new Byte[1024];
+            Byte[] data = new Byte[NetUtil.StateObject.BufferSize];
             MemoryStream ms = new MemoryStream(data);
             BinaryWriter br = new BinaryWriter(ms);
             br.Write(message);
