@@ -29,9 +29,9 @@ namespace ChatServer.util
         {
             Byte[] data = new Byte[NetUtil.StateObject.BufferSize];
             MemoryStream ms = new MemoryStream(data);
-            BinaryWriter br = new BinaryWriter(ms);
-            br.Write(message);
-            br.Close();
+            BinaryWriter bw = new BinaryWriter(ms);
+            bw.Write(message);
+            bw.Close();
             ms.Close();
             return data;
         }
